@@ -1,0 +1,20 @@
+Imports System.Web
+Imports System.Web.Http
+Imports NLog
+Public Class WebApiApplication
+    Inherits System.Web.HttpApplication
+    Public Property _logger As Logger = LogManager.GetCurrentClassLogger()
+    Protected Sub Application_Start()
+        GlobalConfiguration.Configure(AddressOf WebApiConfig.Register)
+
+    End Sub
+
+    Public Sub LoglException(exc As String)
+        GlobalDiagnosticsContext.Set("UserId", "")
+        GlobalDiagnosticsContext.Set("exc", exc.ToString())
+        _logger.[Error](exc, exc, Nothing)
+
+        GlobalDiagnosticsContext.Clear()
+    End Sub
+
+End Class

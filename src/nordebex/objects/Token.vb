@@ -1,0 +1,23 @@
+Namespace nordebex.objects
+Public Class Token
+    Public Class Class1
+        Public Property Request As New Request
+    End Class
+
+    Public Class Request
+        Public Property UserName As String
+        Public Property Password As String
+
+    End Class
+    Public Class replay
+        Public Property Token As String
+        ''' <summary>
+        ''' Nothing on a Date means its default, the minimum Date, not null.
+        ''' </summary>
+        Public Property Expexpires As Date = Nothing
+
+    End Class
+
+
+End Class
+End Namespace
