@@ -17,7 +17,7 @@ stop
 mkdir -p "$run"
 [ -f "$top/src/bin/mivoTo.dll" ] || dotnet build "$top/src/mivoTo.vbproj" -v q -nologo
 [ -f "$top/stubs/Server/bin/Server.dll" ] || dotnet build "$top/stubs/Server/Server.vbproj" -v q -nologo
-(cd "$top/stubs" && exec dotnet Server/bin/Server.dll "$top/src/App_Data/schema.sql" "$top/stubs") > "$run/stubs.log" 2>&1 &
+(cd "$top/stubs" && exec dotnet Server/bin/Server.dll 14330 8081 RSSQL="$top/src/App_Data/schema.sql,$top/stubs/seed.sql" C5="$top/stubs/c5.sql") > "$run/stubs.log" 2>&1 &
 echo $! > "$run/stubs.pid"
 export MONO_IOMAP=all
 fastcgi-mono-server4 /applications=/:"$top/src" /socket=tcp:127.0.0.1:9000 > "$run/fastcgi.log" 2>&1 &
@@ -25,7 +25,7 @@ echo $! > "$run/fastcgi.pid"
 sed "s#RUN#$run#g" "$top/stubs/nginx.conf" > "$run/nginx.conf"
 nginx -c "$run/nginx.conf"
 for i in $(seq 1 120); do
-  curl -sf http://127.0.0.1:8080/api/status > /dev/null && { echo "service on http://127.0.0.1:8080"; exit 0; }
+  (echo > /dev/tcp/127.0.0.1/14330) 2>/dev/null && curl -sf http://127.0.0.1:8080/api/status > /dev/null && { echo "service on http://127.0.0.1:8080"; exit 0; }
   sleep 1
 done
 echo "the service did not answer; see $run/*.log" >&2

@@ -11,7 +11,6 @@ Public Class TokenHent
         Dim Username As String = value.Request.UserName
         Dim Password As String = value.Request.Password
 
-        Tokennr = New replay
 
         Using DBConn As New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
             Dim SQLcmd As SqlCommand
@@ -29,6 +28,7 @@ Public Class TokenHent
 
             If datatab.Tables(0).Rows.Count = 1 Then
                 '  Her skal der laves  nyt TOKEN 
+                Tokennr = New replay
                 Tokennr.Token = Guid.NewGuid().ToString()
                 Tokennr.Expexpires = Format(DateAdd(DateInterval.Day, 2, Today()), "yyyy-MM-dd HH:mm:ss")
                 Using DBConnUpdate1 As New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
