@@ -15,8 +15,8 @@ stop() {
 stop
 [ "${1:-}" = stop ] && exit 0
 mkdir -p "$run"
-[ -f "$top/src/bin/mivoTo.dll" ] || dotnet build "$top/src/mivoTo.vbproj" -v q -nologo
-[ -f "$top/stubs/Server/bin/Server.dll" ] || dotnet build "$top/stubs/Server/Server.vbproj" -v q -nologo
+dotnet build "$top/src/mivoTo.vbproj" -v q -nologo > "$run/build.log"
+dotnet build "$top/stubs/Server/Server.vbproj" -v q -nologo >> "$run/build.log"
 (cd "$top/stubs" && exec dotnet Server/bin/Server.dll 14330 8081 RSSQL="$top/src/App_Data/schema.sql,$top/stubs/seed.sql" C5="$top/stubs/c5.sql") > "$run/stubs.log" 2>&1 &
 echo $! > "$run/stubs.pid"
 export MONO_IOMAP=all
