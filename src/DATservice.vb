@@ -342,6 +342,7 @@ Public Class DATservice
                 End Using
                 Dim r As New mivoTo.nordebex.objects.ordreopret.Request With _
                     {.ShopInfo = shopinfo,
+                     .ShiptoInfo = shipinfo,
                      .HeaderInfo = header,
                      .Insurance = Ins,
                      .OrderInfo = orderinfo,
@@ -354,6 +355,7 @@ Public Class DATservice
                     up.Open()
                     Dim command51 As New System.Data.SqlClient.SqlCommand("update  ExternData set  EdiHentet='true' where id =@id", up)
                     command51.Parameters.AddWithValue("id", row.item("id").ToString)
+                    command51.ExecuteNonQuery()
                     up.Close()
 
                 End Using
@@ -495,6 +497,7 @@ Public Class DATservice
                     up.Open()
                     Dim command51 As New System.Data.SqlClient.SqlCommand("update  tbl_LorvaNo_pakkeliste set  EdiHentet='true' where id =@id", up)
                     command51.Parameters.AddWithValue("id", row.item("id").ToString)
+                    command51.ExecuteNonQuery()
                     up.Close()
 
                 End Using
@@ -535,7 +538,7 @@ Public Class DATservice
                 Return "is created"
             End If
 
-            Dim associateCmd As SqlCommand = New SqlCommand("INSERT INTO  tbl_oss_upload_ftp OSSKundenr,Projectname,Kundeordrenr,OpretDato,SalgsDato,Fejlbeskrivelse,FejlKode,Model,Type,Producent,Imei,Serialnr,Laasekode,Tilbehor,Forsikringsnr,Forsikringselskab,ForsikringsEmail,Maxpris,Selvrisiko,EjerNavn,EjerAdresse,EjerPostnr,EjerBy,EjerTlf,EjerEmail,Garanti,SalgsDato,Returslutkunde,Kunderefnr,Shopnavn,ShopAdresse,ShopPostnr,ShopBy,ShopTlf,ShopEmail,Levnavn,levadresse,levco,levpostnr,levby,LeveringEmail,Komentar) OUTPUT Inserted.id VALUES (@OSSKundenr,@Projectname,@Kundeordrenr,@OpretDato,@SalgsDato,@Fejlbeskrivelse,@FejlKode,@Model,@Type,@Producent,@Imei,@Serialnr,@Laasekode,@Tilbehor,@Forsikringsnr,@Forsikringselskab,@ForsikringsEmail,@Maxpris,@Selvrisiko,@EjerNavn,@EjerAdresse,@EjerPostnr,@EjerBy,@EjerTlf,@EjerEmail,@Garanti,@SalgsDato,@Returslutkunde,@Kunderefnr,@Shopnavn,@ShopAdresse,@ShopPostnr,@ShopBy,@ShopTlf,@ShopEmail,@Levnavn,@levadresse,@levco,@levpostnr,@levby,@LeveringEmail,@Komentar)", RSSQL)
+            Dim associateCmd As SqlCommand = New SqlCommand("INSERT INTO  tbl_oss_upload_ftp (OSSKundenr,Projectname,Kundeordrenr,OpretDato,SalgsDato,Fejlbeskrivelse,FejlKode,Model,Type,Producent,Imei,Serialnr,Laasekode,Tilbehor,Forsikringsnr,Forsikringselskab,ForsikringsEmail,Maxpris,Selvrisiko,EjerNavn,EjerAdresse,EjerPostnr,EjerBy,EjerTlf,EjerEmail,Garanti,Returslutkunde,Kunderefnr,Shopnavn,ShopAdresse,ShopPostnr,ShopBy,ShopTlf,ShopEmail,Levnavn,levadresse,levco,levpostnr,levby,LeveringEmail,Komentar) OUTPUT Inserted.id VALUES (@OSSKundenr,@Projectname,@Kundeordrenr,@OpretDato,@SalgsDato,@Fejlbeskrivelse,@FejlKode,@Model,@Type,@Producent,@Imei,@Serialnr,@Laasekode,@Tilbehor,@Forsikringsnr,@Forsikringselskab,@ForsikringsEmail,@Maxpris,@Selvrisiko,@EjerNavn,@EjerAdresse,@EjerPostnr,@EjerBy,@EjerTlf,@EjerEmail,@Garanti,@Returslutkunde,@Kunderefnr,@Shopnavn,@ShopAdresse,@ShopPostnr,@ShopBy,@ShopTlf,@ShopEmail,@Levnavn,@levadresse,@levco,@levpostnr,@levby,@LeveringEmail,@Komentar)", RSSQL)
             ' A parameter whose value is Nothing is treated by SqlClient as not supplied, so the
             ' insert fails for any such field. Callers should send empty strings rather than
             ' nulls.
@@ -577,7 +580,6 @@ Public Class DATservice
             Else
                 associateCmd.Parameters.AddWithValue("Garanti", "False")
             End If
-            associateCmd.Parameters.AddWithValue("SalgsDato", If(json.Request.OwnerInfo.PurchaseDate.HasValue, json.Request.OwnerInfo.PurchaseDate, DBNull.Value))
 
             ' Only DeliveryMethod "1" marks the device for return to the end customer.
             If (json.Request.OwnerInfo.DeliveryMethod = "1") Then
@@ -616,7 +618,7 @@ Public Class DATservice
             End If
 
 
-            associateCmd.Parameters.AddWithValue("Accessories", acc)
+            associateCmd.Parameters.AddWithValue("Tilbehor", acc)
 
             Try
 
@@ -754,6 +756,7 @@ Public Class DATservice
                     s2Cmd.Parameters.AddWithValue("EventType", statusItem.StatusNo)
                     s2Cmd.Parameters.AddWithValue("EventInformation", statusItem.StatusDescription)
                     s2Cmd.Parameters.AddWithValue("Externordrenr", id)
+                    s2Cmd.ExecuteScalar()
 
 
                 Next

@@ -10,7 +10,7 @@ Public Class ordreController
     '//////////////////HENT LISTE AF ORDRER//////////////////////////////////////////////
 
     ' GET: api/ordre
-    Function GetValues() As IEnumerable(Of String)
+    Function GetValues() As Object
 
         Dim UserName As String = HttpContext.Current.Request.Headers("UserName")
         Dim Token As String = HttpContext.Current.Request.Headers("Token")
