@@ -107,7 +107,7 @@ Public Class Freight
 
         Dim GLSSettings = New JsonSerializerSettings()
         GLSSettings.NullValueHandling = NullValueHandling.Ignore
-        Dim createShipmentUri = New Uri("https://api.gls.dk/ws/DK/V1/CreateShipment")
+        Dim createShipmentUri = New Uri(ConfigurationManager.AppSettings("GLSCreateShipment"))
 
 
         Dim jsonDataBytes = Encoding.UTF8.GetBytes(JsonConvert.SerializeObject(objGLS, GLSSettings))
