@@ -785,7 +785,15 @@ Public Class DATservice
 
     Public Function nordebexOfferreply() As List(Of mivoTo.nordebex.objects.Status.Offerreply)
         Dim s As New List(Of mivoTo.nordebex.objects.Status.Offerreply)
-
+        Using databaseConnection As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
+            Dim replies As New DataSet
+            databaseConnection.Open()
+            Dim adapter As New SqlDataAdapter(New SqlCommand("SELECT * FROM DAT_service_Offerreply ORDER BY id", databaseConnection))
+            adapter.Fill(replies, "DAT_service_Offerreply")
+            For Each row In replies.Tables(0).Rows
+                s.Add(New mivoTo.nordebex.objects.Status.Offerreply With {.Offerreply = row("Offerreply").ToString, .Price = row("Price").ToString, .DateTime = row("DateTime"), .Comment = row("Comment").ToString})
+            Next
+        End Using
         Return s
     End Function
 
@@ -794,7 +802,19 @@ Public Class DATservice
 
         Dim s As New mivoTo.nordebex.objects.Status.Offerreply
 
-        Return "OK"
+        Using databaseConnection As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
+            databaseConnection.Open()
+            Dim command As New SqlCommand("INSERT INTO DAT_service_Offerreply (Offerreply, Price, [DateTime], Comment) OUTPUT Inserted.id VALUES (@Offerreply, @Price, @DateTime, @Comment)", databaseConnection)
+            command.Parameters.AddWithValue("Offerreply", value.Offerreply)
+            command.Parameters.AddWithValue("Price", value.Price)
+            command.Parameters.AddWithValue("DateTime", value.DateTime)
+            command.Parameters.AddWithValue("Comment", value.Comment)
+            Try
+                Return command.ExecuteScalar().ToString()
+            Catch ex As Exception
+                Return "Error " + ex.Message
+            End Try
+        End Using
     End Function
 
 

@@ -8,7 +8,7 @@ Public Class OfferreplyController
     Inherits System.Web.Http.ApiController
 
     ' GET: api/Offerreply
-    Function GetValues() As IEnumerable(Of String)
+    Function GetValues() As Object
 
 
         Dim UserName As String = HttpContext.Current.Request.Headers("UserName")
@@ -33,7 +33,7 @@ Public Class OfferreplyController
 
     ' POST: api/Offerreply
 
-    Function PostValue(<FromBody()> ByVal value As nordebex.objects.Status.Offerreply) As IEnumerable(Of String)
+    Function PostValue(<FromBody()> ByVal value As nordebex.objects.Status.Offerreply) As Object
 
 
         Dim UserName As String = HttpContext.Current.Request.Headers("UserName")

@@ -20,3 +20,10 @@ INSERT INTO Tilbud (OrderNr, Tilbudtekst) VALUES (1002, 'Not yet');
 INSERT INTO Skadebilleder (Ordrenr, Guid) VALUES (1001, 'front.jpg');
 INSERT INTO Skadebilleder (Ordrenr, Guid) VALUES (1001, 'back.jpg');
 INSERT INTO Tbl_repairorder_lineparts (Ordrenummer, varenummer, varetekst, antal, Garanti) VALUES (1001, 'DSP-1', 'Display', 1, 1);
+-- Bookings: department 1 has two at one slot and one at another inside the range, one outside it;
+-- department 2 has one inside it.
+INSERT INTO Booking (Afdeling, dato, tid) VALUES (1, '2026-12-10 00:00:00', '1900-01-01 09:00:00');
+INSERT INTO Booking (Afdeling, dato, tid) VALUES (1, '2026-12-10 00:00:00', '1900-01-01 09:00:00');
+INSERT INTO Booking (Afdeling, dato, tid) VALUES (1, '2026-12-11 00:00:00', '1900-01-01 13:00:00');
+INSERT INTO Booking (Afdeling, dato, tid) VALUES (1, '2026-12-20 00:00:00', '1900-01-01 09:00:00');
+INSERT INTO Booking (Afdeling, dato, tid) VALUES (2, '2026-12-10 00:00:00', '1900-01-01 09:00:00');

@@ -12,8 +12,22 @@ Public Class Bookingsystem
         Dim Fradato As Date = value.Fradato
         Dim Tildato As Date = value.tildato
         Dim Afdeling As Integer = value.Afdeling
+        Dim result As New Booking.Class1
 
-        Return ""
+        Using db As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
+            Dim slots As New DataSet
+            db.Open()
+            Dim command As New SqlCommand("SELECT dato, tid, COUNT(*) AS antal FROM Booking WHERE Afdeling = @Afdeling AND dato >= @Fradato AND dato <= @Tildato GROUP BY dato, tid ORDER BY dato, tid", db)
+            command.Parameters.AddWithValue("Afdeling", Afdeling)
+            command.Parameters.AddWithValue("Fradato", Fradato)
+            command.Parameters.AddWithValue("Tildato", Tildato)
+            Dim adapter As New SqlDataAdapter(command)
+            adapter.Fill(slots, "Booking")
+            For Each row In slots.Tables(0).Rows
+                result.Respons.Add(New Booking.Respons With {.dato = row("dato"), .tid = row("tid"), .antal = row("antal")})
+            Next
+        End Using
+        Return JsonConvert.SerializeObject(result)
     End Function
 
 End Class
