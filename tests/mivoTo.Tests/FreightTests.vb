@@ -36,20 +36,6 @@ Public Class FreightTests
         Return Encoding.GetEncoding(28591).GetString(Convert.FromBase64String(parcel("label").ToString()))
     End Function
 
-    Private Function Query(sql As String, Optional pakkenr As String = "") As Object()
-        Using connection As New SqlClient.SqlConnection(service.ConnectionString("RSSQL"))
-            connection.Open()
-            Dim command As New SqlClient.SqlCommand(sql, connection)
-            command.Parameters.AddWithValue("pakkenr", pakkenr)
-            Using row = command.ExecuteReader()
-                Assert.True(row.Read())
-                Dim values(row.FieldCount - 1) As Object
-                row.GetValues(values)
-                Return values
-            End Using
-        End Using
-    End Function
-
     <Fact>
     Public Sub GlsBookingGivesTheConsignmentAndItsLabelAndStoresTheParcel()
         Dim parcel = Book(Booking("GLS", "Business"))
@@ -58,12 +44,12 @@ Public Class FreightTests
         Assert.StartsWith("%PDF", Label(parcel))
         Assert.Contains("(Consignment " & consignment & ")", Label(parcel))
         Assert.Contains("(Vej 1)", Label(parcel))
-        Assert.Equal({consignment, "Business", "True", "Ann Hansen"}, Query("SELECT Postdk_nummer, Post_type, EDI, Sendt_til FROM PakkeNummer WHERE pakkenr = @pakkenr", consignment).Select(Function(v) v.ToString()))
+        Assert.Equal({consignment, "Business", "True", "Ann Hansen"}, service.Rows("SELECT Postdk_nummer, Post_type, EDI, Sendt_til FROM PakkeNummer WHERE pakkenr = @p0", consignment).Single().Select(Function(v) v.ToString()))
     End Sub
 
     <Fact>
     Public Sub PostnordBookingNumbersFromTheCounterWithACheckDigit()
-        Dim counter = CLng(Query("SELECT SSCC FROM SSCC_nr")(0))
+        Dim counter = CLng(service.Rows("SELECT SSCC FROM SSCC_nr").Single()(0))
         Dim digits = Right("000000000" & counter, 9)
         digits = digits.Substring(0, 1) & "5712239" & digits
         Dim sum = Enumerable.Range(0, 17).Sum(Function(i) CInt(digits.Substring(i, 1)) * If(i Mod 2 = 0, 3, 1))
@@ -72,7 +58,7 @@ Public Class FreightTests
         Assert.StartsWith("%PDF", Label(parcel))
         Assert.Contains("(Z 19   Service )", Label(parcel))
         Assert.Contains("(Kolli-id \(00\) " & parcel("pnnr").ToString() & ")", Label(parcel))
-        Assert.Equal(counter + 1, CLng(Query("SELECT SSCC FROM SSCC_nr")(0)))
+        Assert.Equal(counter + 1, CLng(service.Rows("SELECT SSCC FROM SSCC_nr").Single()(0)))
         Dim png = Book(Booking("POSTNORD", "Privatpakke"), "png")
         Assert.Equal(New Byte() {137, 80, 78, 71}, Convert.FromBase64String(png("label").ToString()).Take(4))
     End Sub
@@ -81,7 +67,7 @@ Public Class FreightTests
     Public Sub MyPackCollectWithDeliveryIsStoredAndReprintedAsMyPackHome()
         Dim parcel = Book(Booking("POSTNORD", "MyPack Collect", "True"))
         Assert.Contains("(Z 17   Service 63)", Label(parcel))
-        Assert.Equal("MyPack Home", Query("SELECT Post_type FROM PakkeNummer WHERE pakkenr = @pakkenr", parcel("pnnr").ToString())(0))
+        Assert.Equal("MyPack Home", service.Rows("SELECT Post_type FROM PakkeNummer WHERE pakkenr = @p0", parcel("pnnr").ToString()).Single()(0))
         Dim reprint = service.Send(HttpMethod.Get, "api/Freight/" & parcel("pnnr").ToString(), Nothing)
         Assert.Equal(HttpStatusCode.Accepted, reprint.StatusCode)
         Dim again = JObject.Parse(service.Text(reprint))
@@ -95,6 +81,6 @@ Public Class FreightTests
         Dim parcel = Book(Booking("POSTNORD", "Return Pick Up"))
         Assert.Equal(20, parcel("pnnr").ToString().Length)
         Assert.Equal(JTokenType.Null, parcel("label").Type)
-        Assert.Equal("Return Pick Up", Query("SELECT Post_type FROM PakkeNummer WHERE pakkenr = @pakkenr", parcel("pnnr").ToString())(0))
+        Assert.Equal("Return Pick Up", service.Rows("SELECT Post_type FROM PakkeNummer WHERE pakkenr = @p0", parcel("pnnr").ToString()).Single()(0))
     End Sub
 End Class

@@ -68,6 +68,26 @@ Public Class ServiceFixture
         Return Client.SendAsync(request).Result
     End Function
 
+    ''' <summary>The rows a query of the service's database gives, its values bound as @p0, @p1 and on.</summary>
+    Public Function Rows(sql As String, ParamArray values As Object()) As List(Of Object())
+        Dim found As New List(Of Object())
+        Using connection As New SqlClient.SqlConnection(ConnectionString("RSSQL"))
+            connection.Open()
+            Dim command As New SqlClient.SqlCommand(sql, connection)
+            For i = 0 To values.Length - 1
+                command.Parameters.AddWithValue("p" & i, values(i))
+            Next
+            Using reader = command.ExecuteReader()
+                While reader.Read()
+                    Dim row(reader.FieldCount - 1) As Object
+                    reader.GetValues(row)
+                    found.Add(row)
+                End While
+            End Using
+        End Using
+        Return found
+    End Function
+
     Public Function Text(answer As HttpResponseMessage) As String
         Return answer.Content.ReadAsStringAsync().Result
     End Function
