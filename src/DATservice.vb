@@ -421,9 +421,9 @@ Public Class DATservice
 
                         Prodinfo.ImeiNumber = serviceData.Tables(0).Rows(0)("ImeiNumber").ToString
                         Prodinfo.LockCode = serviceData.Tables(0).Rows(0)("LOCK_CODE").ToString
-                        Prodinfo.Manufacturer = serviceData.Tables(0).Rows(0)("ObjectName").ToString
-                        Prodinfo.ModelCode = serviceData.Tables(0).Rows(0)("BrandName").ToString
-                        Prodinfo.ObjectName = serviceData.Tables(0).Rows(0)("ModelCode").ToString
+                        Prodinfo.Manufacturer = serviceData.Tables(0).Rows(0)("BrandName").ToString
+                        Prodinfo.ModelCode = serviceData.Tables(0).Rows(0)("ModelCode").ToString
+                        Prodinfo.ObjectName = serviceData.Tables(0).Rows(0)("ObjectName").ToString
                         Prodinfo.SerialNumber = serviceData.Tables(0).Rows(0)("SerialNumber").ToString
 
                         ' OrderType drives both insurance and warranty. "Insurance" fills the

@@ -212,9 +212,9 @@ Public Class Freight
         Dim Tilvalg = ""
         Dim sms = ""
         Dim sms_modt = ""
-        ' Z and Tilvalg feed the label template. Collect uses Z 19. With omdeling "True" the post
-        ' type becomes MyPack Home with Z 17 and service 63, and this rewritten type is the one
-        ' stored.
+        ' Z and Tilvalg feed the label template. Collect uses Z 19. MyPack Home uses Z 17 and
+        ' service 63, and with omdeling "True" a Collect becomes MyPack Home, the rewritten type
+        ' being the one stored.
         If value.erhverv = "MyPack Collect" Then
             Z = "19"
             If value.omdeling = "True" Then
@@ -222,6 +222,9 @@ Public Class Freight
                 Z = "17"
                 Tilvalg = "63"
             End If
+        ElseIf value.erhverv = "MyPack Home" Then
+            Z = "17"
+            Tilvalg = "63"
         End If
         ' Email is preferred over mobile. Comparing with "" also treats Nothing as empty, and with
         ' neither set the notification goes to the fixed fallback mailbox.
@@ -248,7 +251,7 @@ Public Class Freight
             Dim commInsert As New SqlCommand("INSERT INTO PakkeNummer (Sendt_til,Sendt_fra,Brugt,Dato,SCID,pakkenr,Akut_type,Sendt_til_adresse,Sendt_til_by,sendt_fra_adresse,Sendt_fra_by,Postdk_nummer,Post_type,SMS,SMSnr,Sendt_til_post,Sendt_til_land,Sendt_fra_post,Sendt_fra_land,Afding, tek, Email,AkutOrdrenr) VALUES (@Sendt_til,@Sendt_fra,@Brugt,@Dato,@SCID,@pakkenr,@Akut_type,@Sendt_til_adresse,@Sendt_til_by,@sendt_fra_adresse,@Sendt_fra_by,@Postdk_nummer,@Post_type,@SMS ,@SMSnr,@Sendt_til_post ,@Sendt_til_land,@Sendt_fra_post,@Sendt_fra_land,@Afding, @tek, @Email,@AkutOrdrenr)", dbinsert)
 
             ' Fields are bound as they arrive. SqlClient treats a parameter whose value is Nothing
-            ' as not supplied and rejects the command, so each field here must be non-Nothing.
+            ' as not supplied, so a field left out is bound as NULL below.
             commInsert.Parameters.AddWithValue("@Afding", value.Afdeling)
             commInsert.Parameters.AddWithValue("@tek", value.Tekniker)
             commInsert.Parameters.AddWithValue("@Email", value.ModtagerEmail)
@@ -285,6 +288,9 @@ Public Class Freight
             commInsert.Parameters.AddWithValue("@SMS", sms)
             commInsert.Parameters.AddWithValue("@SMSnr", sms_modt)
             commInsert.Parameters.AddWithValue("@dato", Format(Now, "yyyy-MM-dd HH:mm:ss"))
+            For Each parameter As SqlParameter In commInsert.Parameters
+                If parameter.Value Is Nothing Then parameter.Value = DBNull.Value
+            Next
             commInsert.ExecuteScalar()
         End Using
 
@@ -391,27 +397,22 @@ Public Class Freight
     Public Function Hent_SSCC_nr() As String
         Dim numSSCC As String
         Dim dbSSCC As New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
-        Dim adapSSCC As New SqlDataAdapter
         Dim commSSCC As New SqlCommand
-        Dim dsSSCC As New DataSet
         Try
             numSSCC = ""
             dbSSCC.Open()
             commSSCC.Connection = dbSSCC
             ' Hands out the counter value from before the increment, so the table holds the next
-            ' number to use. Only the first row is read, while the update has no filter and
-            ' increments every row.
-            commSSCC.CommandText = "Select SSCC FROM SSCC_nr "
-            adapSSCC.SelectCommand = commSSCC
-            adapSSCC.Fill(dsSSCC, "SSCC")
-            numSSCC = dsSSCC.Tables("SSCC").Rows(0).Item(0).ToString
-            commSSCC.CommandText = "Update SSCC_nr SET SSCC = SSCC + 1 "
-            commSSCC.ExecuteNonQuery()
+            ' number to use. Reading and incrementing are one statement, so two bookings at once
+            ' never get the same number. The update has no filter and increments every row, and
+            ' the first row's value is used.
+            commSSCC.CommandText = "Update SSCC_nr SET SSCC = SSCC + 1 OUTPUT Inserted.SSCC "
+            numSSCC = (commSSCC.ExecuteScalar() - 1).ToString
             dbSSCC.Close()
         Catch ex As Exception
-            MsgBox(ex.Message)
-            numSSCC = ""
-            Return ""
+            ' The error goes on to the caller, so no number is made up from an empty counter.
+            dbSSCC.Close()
+            Throw
         End Try
 
         dataSSCC_nr = numSSCC
@@ -497,8 +498,7 @@ Public Class Freight
         Dim tjekpnr As String
         Try
             ' Keeps only the last nine digits of the counter, zero-padded on the left, so 1234
-            ' becomes 000001234 and counts past nine digits wrap. An empty result from
-            ' Hent_SSCC_nr pads to nine zeros.
+            ' becomes 000001234 and counts past nine digits wrap.
             pnr = Right("000000000" & Hent_SSCC_nr, 9)
             ' The first digit of the padded number is reused as the leading digit, giving 1 + 7 +
             ' 9 = 17 digits before the check digit.
@@ -509,9 +509,9 @@ Public Class Freight
             ' then the 17 digits and the check digit.
             RIDnr = "00" & Left(tjekpnr, 17) & tjek
         Catch ex As Exception
-            MsgBox(ex.Message)
-            RIDnr = ""
-            Return RIDnr
+            ' A failure goes on to the caller rather than an empty number that would be stored
+            ' and printed.
+            Throw
         End Try
 
         Return RIDnr

@@ -10,11 +10,11 @@ Public Class WebApiApplication
     End Sub
 
     Public Sub LoglException(exc As String)
-        GlobalDiagnosticsContext.Set("UserId", "")
-        GlobalDiagnosticsContext.Set("exc", exc.ToString())
+        MappedDiagnosticsContext.Set("UserId", "")
+        MappedDiagnosticsContext.Set("exc", exc.ToString())
         _logger.[Error](exc, exc, Nothing)
 
-        GlobalDiagnosticsContext.Clear()
+        MappedDiagnosticsContext.Clear()
     End Sub
 
 End Class

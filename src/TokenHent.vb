@@ -19,14 +19,13 @@ Public Class TokenHent
 
             DBConn.Open()
 
-            SQLcmd = New SqlCommand("SELECT * from  DAT_Service_UserName  where UserName=@Username and Password=@Password ", DBConn)
+            SQLcmd = New SqlCommand("SELECT * from  DAT_Service_UserName  where UserName=@Username ", DBConn)
             SQLcmd.Parameters.AddWithValue("UserName", Username)
-            SQLcmd.Parameters.AddWithValue("Password", Password)
 
             SQLAdapt = New SqlDataAdapter(SQLcmd)
             SQLAdapt.Fill(datatab, "DAT_service_ordre")
 
-            If datatab.Tables(0).Rows.Count = 1 Then
+            If datatab.Tables(0).Rows.Count = 1 AndAlso PasswordMatches(Password, datatab.Tables(0).Rows(0)("Password").ToString) Then
                 '  Her skal der laves  nyt TOKEN 
                 Tokennr = New replay
                 Tokennr.Token = Guid.NewGuid().ToString()
@@ -46,6 +45,21 @@ Public Class TokenHent
         End Using
 
         Return Tokennr
+    End Function
+
+    ' The Password column holds "salt:hash" in base64, the hash being PBKDF2 (HMAC-SHA256,
+    ' 100000 rounds, 32 bytes) of the password with that salt.
+    Private Function PasswordMatches(ByVal Password As String, ByVal Stored As String) As Boolean
+        Dim parts = Stored.Split(":"c)
+        If parts.Length <> 2 Then Return False
+        Using kdf As New System.Security.Cryptography.Rfc2898DeriveBytes(Password, Convert.FromBase64String(parts(0)), 100000, System.Security.Cryptography.HashAlgorithmName.SHA256)
+            Dim actual = kdf.GetBytes(32), expected = Convert.FromBase64String(parts(1))
+            Dim diff = actual.Length Xor expected.Length
+            For i = 0 To Math.Min(actual.Length, expected.Length) - 1
+                diff = diff Or (actual(i) Xor expected(i))
+            Next
+            Return diff = 0
+        End Using
     End Function
     Public Function TjekToken(ByVal Username As String, ByVal Token As String) As String
 

@@ -3,7 +3,7 @@
 CREATE TABLE DAT_Service_UserName (
     id INT IDENTITY(1,1) PRIMARY KEY,
     UserName NVARCHAR(50) NOT NULL,
-    Password NVARCHAR(50) NOT NULL
+    Password NVARCHAR(100) NOT NULL
 );
 CREATE TABLE DAT_Service_Token (
     id INT IDENTITY(1,1) PRIMARY KEY,

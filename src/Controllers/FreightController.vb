@@ -52,14 +52,16 @@ Public Class FreightController
 
             Dim Fragt As New Freight
             Dim Print As New nordebex.objects.FragtClass.PN
-            If value.fragtfirma = "GLS" Then
+            If value?.fragtfirma = "GLS" Then
                 Print = Fragt.GLS(value)
-            ElseIf value.fragtfirma = "POSTNORD" Then
+            ElseIf value?.fragtfirma = "POSTNORD" Then
                 If PrintMime = "png" Then
                     Print = Fragt.Postnord(value, Stimulsoft.Report.StiExportFormat.ImagePng)
                 Else
                     Print = Fragt.Postnord(value, Stimulsoft.Report.StiExportFormat.Pdf)
                 End If
+            Else
+                Return Request.CreateResponse(Of String)(HttpStatusCode.BadRequest, "unknown fragtfirma")
             End If
 
             Return Request.CreateResponse(Of nordebex.objects.FragtClass.PN)(HttpStatusCode.Accepted, Print)

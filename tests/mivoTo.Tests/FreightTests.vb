@@ -61,6 +61,8 @@ Public Class FreightTests
         Assert.Equal(counter + 1, CLng(service.Rows("SELECT SSCC FROM SSCC_nr").Single()(0)))
         Dim png = Book(Booking("POSTNORD", "Privatpakke"), "png")
         Assert.Equal(New Byte() {137, 80, 78, 71}, Convert.FromBase64String(png("label").ToString()).Take(4))
+        Dim together = Enumerable.Range(0, 8).Select(Function(i) Task.Run(Function() Book(Booking("POSTNORD", "Return Pick Up")))).ToArray()
+        Assert.Equal(8, together.Select(Function(t) t.Result("pnnr").ToString()).Distinct().Count())
     End Sub
 
     <Fact>
@@ -74,13 +76,16 @@ Public Class FreightTests
         Assert.Equal(parcel("pnnr"), again("pnnr"))
         Assert.Contains("(PostNord MyPack Home)", Label(again))
         Assert.Contains("(Z 17   Service 63)", Label(again))
+        Assert.Contains("(Z 17   Service 63)", Label(Book(Booking("POSTNORD", "MyPack Home"))))
     End Sub
 
     <Fact>
     Public Sub ReturnPickUpGetsANumberAndNoLabel()
-        Dim parcel = Book(Booking("POSTNORD", "Return Pick Up"))
+        Dim request = Booking("POSTNORD", "Return Pick Up")
+        request.Remove("Tekniker") : request.Remove("Afdeling")
+        Dim parcel = Book(request)
         Assert.Equal(20, parcel("pnnr").ToString().Length)
         Assert.Equal(JTokenType.Null, parcel("label").Type)
-        Assert.Equal("Return Pick Up", service.Rows("SELECT Post_type FROM PakkeNummer WHERE pakkenr = @p0", parcel("pnnr").ToString()).Single()(0))
+        Assert.Equal({"Return Pick Up", DBNull.Value, DBNull.Value}, service.Rows("SELECT Post_type, tek, Afding FROM PakkeNummer WHERE pakkenr = @p0", parcel("pnnr").ToString()).Single())
     End Sub
 End Class

@@ -33,6 +33,7 @@ Public Class OrderTests
         Assert.Equal("lorvaNo", packed("HeaderInfo")("ProjectName").ToString())
         Assert.Equal("BO-77", packed("OrderInfo")("CustomerOrderNumber").ToString())
         Assert.Equal("No power at all", packed("OrderInfo")("DefectDescription").ToString())
+        Assert.Equal({"Samsung", "SM-1", "Galaxy"}, {"Manufacturer", "ModelCode", "ObjectName"}.Select(Function(f) packed("ProdInfo")(f).ToString()))
         Assert.Equal("Mobilbutikken Vejle", packed("ShopInfo")("Name").ToString())
         Assert.Equal("LN-77", packed("ShopInfo")("OrderNo").ToString())
         Assert.Equal("Willis", packed("Insurance")("Name").ToString())

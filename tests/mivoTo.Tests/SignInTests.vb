@@ -22,6 +22,7 @@ Public Class SignInTests
         Assert.Equal(HttpStatusCode.Accepted, answer.StatusCode)
         Dim reply = JObject.Parse(service.Text(answer))
         Assert.Equal(Today.AddDays(2), CDate(reply("Expexpires")))
+        Assert.DoesNotContain("partner-secret", service.Rows("SELECT Password FROM DAT_Service_UserName WHERE UserName = @p0", "partner").Single()(0).ToString())
         Dim status = service.Send(HttpMethod.Get, "api/status/999", Nothing, reply("Token").ToString())
         Assert.Equal(HttpStatusCode.Accepted, status.StatusCode)
         Assert.Equal("""{}""", service.Text(status))
