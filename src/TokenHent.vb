@@ -61,6 +61,7 @@ Public Class TokenHent
             Return diff = 0
         End Using
     End Function
+
     Public Function TjekToken(ByVal Username As String, ByVal Token As String) As String
 
         Try

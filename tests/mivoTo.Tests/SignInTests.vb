@@ -37,11 +37,11 @@ Public Class SignInTests
 
     ' Without the headers the check's query fails as on SQL Server, and its error is the answer.
     <Theory>
-    <InlineData(Nothing, "expects the parameter '@UserName', which was not supplied.")>
-    <InlineData("unknown-token", "Error Token")>
-    <InlineData("expired-token", "Token Expires")>
-    Public Sub AGuardedEndpointRefusesAMissingUnknownOrExpiredToken(token As String, refusal As String)
-        Dim answer = service.Send(HttpMethod.Get, "api/status/1", Nothing, token)
+    <InlineData("api/status/1", Nothing, "expects the parameter '@UserName', which was not supplied.")>
+    <InlineData("api/ordre", "unknown-token", "Error Token")>
+    <InlineData("api/status/1", "expired-token", "Token Expires")>
+    Public Sub AGuardedEndpointRefusesAMissingUnknownOrExpiredToken(path As String, token As String, refusal As String)
+        Dim answer = service.Send(HttpMethod.Get, path, Nothing, token)
         Assert.Equal(HttpStatusCode.BadRequest, answer.StatusCode)
         Assert.StartsWith("""" & If(token Is Nothing, "System.Data.SqlClient.SqlException", refusal), service.Text(answer))
         Assert.Contains(refusal, service.Text(answer))
