@@ -22,7 +22,7 @@ Public Class DATservice
         Dim ret As New mivoTo.nordebex.objects.Status.Request
         Dim statusData As New mivoTo.nordebex.objects.Status.Statusinfo
         Dim offerData As New mivoTo.nordebex.objects.Status.Offer
-        Dim statuslist As New List(Of mivoTo.nordebex.objects.Status.b)
+        Dim statuslist As New List(Of mivoTo.nordebex.objects.Status.StatusEntry)
         Dim usedparts As New List(Of mivoTo.nordebex.objects.Status.Usedpart)
         Dim er As Integer = 0
         Using databaseConnection As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
@@ -67,7 +67,7 @@ Public Class DATservice
                         End If
 
 
-                        Dim s As New mivoTo.nordebex.objects.Status.b
+                        Dim s As New mivoTo.nordebex.objects.Status.StatusEntry
                         s.StatusNo = r.Item("UrlsStatus").ToString
                         s.StatusDescription = r.Item("beskrivelse").ToString
                         s.StatusDate = r.Item("status_date").ToString
@@ -683,7 +683,7 @@ Public Class DATservice
 
                 ' An empty Status list inserts nothing and still returns "OK". A missing list
                 ' raises NullReferenceException.
-                For Each statusItem As mivoTo.nordebex.objects.Status.b In json.Request.Status
+                For Each statusItem As mivoTo.nordebex.objects.Status.StatusEntry In json.Request.Status
 
                     Dim command As New System.Data.SqlClient.SqlCommand("INSERT INTO DAT_service_Status (StatusNo, StatusDate, StatusDescription, WorkDescCode, WorkDescription, ParcelNo, OrderResult, NewIMEI, OfferPrice, OfferPayBy, OfferDescription,Ordrenummer,DatOrdrenummer,ImageLink) OUTPUT Inserted.id VALUES (@StatusNo, @StatusDate, @StatusDescription, @WorkDescCode, @WorkDescription, @ParcelNo, @OrderResult, @NewIMEI, @OfferPrice, @OfferPayBy, @OfferDescription,@Ordrenummer,@DatOrdrenummer, @ImageLink)", databaseConnection)
                     command.Parameters.AddWithValue("StatusNo", statusItem.StatusNo)

@@ -14,7 +14,7 @@ Public Class Status
     ''' or images without a null check.
     ''' </summary>
     Public Class Request
-        Public Property Status As New List(Of b)
+        Public Property Status As New List(Of StatusEntry)
         Public Property Statusinfo As New Statusinfo
         Public Property Offer As New Offer
         Public Property UsedParts() As New List(Of Usedpart)
@@ -24,7 +24,7 @@ Public Class Status
     ''' Dates and numbers here are kept as text exactly as exchanged; any parsing is left to the
     ''' reader.
     ''' </summary>
-    Public Class b
+    Public Class StatusEntry
         Public Property StatusNo As String
         Public Property StatusDate As String
         Public Property StatusDescription As String
