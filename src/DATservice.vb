@@ -227,7 +227,7 @@ Public Class DATservice
                 Dim header As New mivoTo.nordebex.objects.ordreopret.HeaderInfo
                 Dim orderinfo As New mivoTo.nordebex.objects.ordreopret.OrderInfo
                 Dim Ins As New mivoTo.nordebex.objects.ordreopret.Insurance
-                Dim withevt As New mivoTo.nordebex.objects.ordreopret.OwnerInfo
+                Dim ownerinfo As New mivoTo.nordebex.objects.ordreopret.OwnerInfo
                 Dim shopinfo As New mivoTo.nordebex.objects.ordreopret.Shopinfo
                 Dim Prodinfo As New mivoTo.nordebex.objects.ordreopret.ProdInfo
                 Dim shipinfo As New mivoTo.nordebex.objects.ordreopret.Shopinfo
@@ -301,24 +301,24 @@ Public Class DATservice
                     End If
 
 
-                    withevt.Address = repairData.Tables(0).Rows(0)("EjerAdresse").ToString
-                    withevt.City = repairData.Tables(0).Rows(0)("EjerBy").ToString
-                    withevt.CustomerID = ""
-                    withevt.DeliveryMethod = ""
-                    withevt.EmailAddress = repairData.Tables(0).Rows(0)("EjerEmail").ToString
-                    withevt.Name = repairData.Tables(0).Rows(0)("EjerNavn").ToString
-                    withevt.PostalCode = repairData.Tables(0).Rows(0)("EjerPost").ToString
+                    ownerinfo.Address = repairData.Tables(0).Rows(0)("EjerAdresse").ToString
+                    ownerinfo.City = repairData.Tables(0).Rows(0)("EjerBy").ToString
+                    ownerinfo.CustomerID = ""
+                    ownerinfo.DeliveryMethod = ""
+                    ownerinfo.EmailAddress = repairData.Tables(0).Rows(0)("EjerEmail").ToString
+                    ownerinfo.Name = repairData.Tables(0).Rows(0)("EjerNavn").ToString
+                    ownerinfo.PostalCode = repairData.Tables(0).Rows(0)("EjerPost").ToString
                     ' The date is parsed from text in the server's current culture. A NULL
                     ' Salgsdato becomes "", and CDate throws on it.
-                    withevt.PurchaseDate = CDate(repairData.Tables(0).Rows(0)("Salgsdato").ToString)
-                    withevt.TelephoneNr = repairData.Tables(0).Rows(0)("EjerMobil").ToString
+                    ownerinfo.PurchaseDate = CDate(repairData.Tables(0).Rows(0)("Salgsdato").ToString)
+                    ownerinfo.TelephoneNr = repairData.Tables(0).Rows(0)("EjerMobil").ToString
 
                     ' Only payment form "G" counts as warranty. Warranty is carried as the text
                     ' "True" or "False", not as a Boolean.
                     If repairData.Tables(0).Rows(0)("BetalingsForm").ToString = "G" Then
-                        withevt.Warranty = "True"
+                        ownerinfo.Warranty = "True"
                     Else
-                        withevt.Warranty = "False"
+                        ownerinfo.Warranty = "False"
                     End If
 
                     shopinfo.Address = repairData.Tables(0).Rows(0)("ButikAdresse").ToString
@@ -346,7 +346,7 @@ Public Class DATservice
                      .HeaderInfo = header,
                      .Insurance = Ins,
                      .OrderInfo = orderinfo,
-                     .OwnerInfo = withevt,
+                     .OwnerInfo = ownerinfo,
                      .ProdInfo = Prodinfo
                     }
 
@@ -383,7 +383,7 @@ Public Class DATservice
                 Dim header As New mivoTo.nordebex.objects.ordreopret.HeaderInfo
                 Dim orderinfo As New mivoTo.nordebex.objects.ordreopret.OrderInfo
                 Dim Ins As New mivoTo.nordebex.objects.ordreopret.Insurance
-                Dim withevt As New mivoTo.nordebex.objects.ordreopret.OwnerInfo
+                Dim ownerinfo As New mivoTo.nordebex.objects.ordreopret.OwnerInfo
                 Dim shopinfo As New mivoTo.nordebex.objects.ordreopret.Shopinfo
                 Dim Prodinfo As New mivoTo.nordebex.objects.ordreopret.ProdInfo
                 Dim acc As New List(Of mivoTo.nordebex.objects.ordreopret.Accessory)
@@ -440,20 +440,20 @@ Public Class DATservice
                         End If
 
 
-                        withevt.Address = serviceData.Tables(0).Rows(0)("Address").ToString
-                        withevt.City = serviceData.Tables(0).Rows(0)("Town").ToString
-                        withevt.CustomerID = ""
-                        withevt.DeliveryMethod = serviceData.Tables(0).Rows(0)("DeliveryMethod").ToString
-                        withevt.EmailAddress = serviceData.Tables(0).Rows(0)("EmailAddress").ToString
-                        withevt.Name = serviceData.Tables(0).Rows(0)("Name").ToString
-                        withevt.PostalCode = serviceData.Tables(0).Rows(0)("PostalCode").ToString
-                        withevt.PurchaseDate = CDate(serviceData.Tables(0).Rows(0)("PurchaseDate").ToString)
-                        withevt.TelephoneNr = serviceData.Tables(0).Rows(0)("MobilePhoneNr").ToString
+                        ownerinfo.Address = serviceData.Tables(0).Rows(0)("Address").ToString
+                        ownerinfo.City = serviceData.Tables(0).Rows(0)("Town").ToString
+                        ownerinfo.CustomerID = ""
+                        ownerinfo.DeliveryMethod = serviceData.Tables(0).Rows(0)("DeliveryMethod").ToString
+                        ownerinfo.EmailAddress = serviceData.Tables(0).Rows(0)("EmailAddress").ToString
+                        ownerinfo.Name = serviceData.Tables(0).Rows(0)("Name").ToString
+                        ownerinfo.PostalCode = serviceData.Tables(0).Rows(0)("PostalCode").ToString
+                        ownerinfo.PurchaseDate = CDate(serviceData.Tables(0).Rows(0)("PurchaseDate").ToString)
+                        ownerinfo.TelephoneNr = serviceData.Tables(0).Rows(0)("MobilePhoneNr").ToString
 
                         If serviceData.Tables(0).Rows(0)("OrderType").ToString = "Repair Within Warranty" Then
-                            withevt.Warranty = "True"
+                            ownerinfo.Warranty = "True"
                         Else
-                            withevt.Warranty = "False"
+                            ownerinfo.Warranty = "False"
                     End If
 
                     ' Shop details come from a separate database ("C5" connection string), found
@@ -485,7 +485,7 @@ Public Class DATservice
                          .HeaderInfo = header,
                          .Insurance = Ins,
                          .OrderInfo = orderinfo,
-                         .OwnerInfo = withevt,
+                         .OwnerInfo = ownerinfo,
                          .ProdInfo = Prodinfo
                         }
 
