@@ -233,17 +233,17 @@ Public Class DATservice
                 Dim shipinfo As New mivoTo.nordebex.objects.ordreopret.Shopinfo
                 Dim acc As New List(Of mivoTo.nordebex.objects.ordreopret.Accessory)
 
-                Using c5 As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
+                Using repairConnection As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
 
 
                     Dim repairData As New DataSet
                     Dim repairCommand As SqlCommand
 
-                    c5.Open()
+                    repairConnection.Open()
                     repairData.Reset()
                     ' Exactly one tbl_repairOrder row is expected per ExternData row. Every field
                     ' below reads Rows(0).
-                    repairCommand = New SqlCommand("select * from tbl_repairOrder where  ordrenummer =@ordrenummer", c5)
+                    repairCommand = New SqlCommand("select * from tbl_repairOrder where  ordrenummer =@ordrenummer", repairConnection)
                     repairCommand.Parameters.AddWithValue("ordrenummer", row.Item("ordrenummer").ToString)
 
                     Dim repairAdapter As New SqlDataAdapter(repairCommand)
@@ -388,17 +388,17 @@ Public Class DATservice
                 Dim Prodinfo As New mivoTo.nordebex.objects.ordreopret.ProdInfo
                 Dim acc As New List(Of mivoTo.nordebex.objects.ordreopret.Accessory)
 
-                Using c5 As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
+                Using serviceConnection As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
 
 
                     Dim serviceData As New DataSet
                     Dim serviceCommand As SqlCommand
 
-                    c5.Open()
+                    serviceConnection.Open()
                     serviceData.Reset()
                     ' Each packing-list row must have exactly one service order whose
                     ' CustomerOrderNumber equals the row's Ordrenummer.
-                    serviceCommand = New SqlCommand("select * from LorvaNo_Serivceorder where  CustomerOrderNumber =@CustomerOrderNumber", c5)
+                    serviceCommand = New SqlCommand("select * from LorvaNo_Serivceorder where  CustomerOrderNumber =@CustomerOrderNumber", serviceConnection)
                     serviceCommand.Parameters.AddWithValue("CustomerOrderNumber", row.Item("Ordrenummer").ToString)
                     Dim serviceAdapter As New SqlDataAdapter(serviceCommand)
                     serviceAdapter.Fill(serviceData, "LorvaNo_Serivceorder")
