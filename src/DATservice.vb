@@ -129,10 +129,6 @@ Public Class DATservice
 
                             ' billeder
 
-
-                            Dim imagelink As String = ""
-
-
                             Using images As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
                                 Dim imageResult As New DataSet
                                 Dim sqlCommand3 As SqlCommand
@@ -148,9 +144,7 @@ Public Class DATservice
                                 ' plus the row's Guid, so the Guid column must hold the stored
                                 ' file name.
                                 For Each Line In imageResult.Tables(0).Rows
-                                    imagelink = "https://images.example/" + Line.item("Guid").ToString
-
-                                    offerData.ImageLink.Add(imagelink)
+                                    offerData.ImageLink.Add("https://images.example/" + Line.item("Guid").ToString)
                                 Next
                             End Using
 
@@ -799,8 +793,6 @@ Public Class DATservice
 
 
     Public Function DATOfferreply(ByVal value As mivoTo.nordebex.objects.Status.Offerreply) As String
-
-        Dim s As New mivoTo.nordebex.objects.Status.Offerreply
 
         Using databaseConnection As New System.Data.SqlClient.SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
             databaseConnection.Open()

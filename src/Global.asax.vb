@@ -11,7 +11,7 @@ Public Class WebApiApplication
 
     Public Sub LoglException(exc As String)
         MappedDiagnosticsContext.Set("UserId", "")
-        MappedDiagnosticsContext.Set("exc", exc.ToString())
+        MappedDiagnosticsContext.Set("exc", exc)
         _logger.[Error](exc, exc, Nothing)
 
         MappedDiagnosticsContext.Clear()

@@ -7,7 +7,6 @@ Imports mivoTo.nordebex.objects.Token
 Public Class TokenHent
 
     Function Tokennr(ByVal value As Class1) As replay
-        Dim stat As String = "Fejl"
         Dim Username As String = value.Request.UserName
         Dim Password As String = value.Request.Password
 

@@ -21,10 +21,7 @@ Namespace Controllers
         Function PostValue(<FromBody()> ByVal value As nordebex.objects.Booking.Request) As String
 
             Dim Bookingsystem As New nordebex.objects.Bookingsystem
-            Dim respons As String
-            respons = Bookingsystem.Bookingslot(value)
-
-            Return respons
+            Return Bookingsystem.Bookingslot(value)
         End Function
 
 
