@@ -244,8 +244,7 @@ Public Class Freight
 
         ' The number is taken from the counter before the insert, so it stays consumed even if the
         ' insert or rendering fails.
-        Dim nyPNnr As String = DanSSCCnr()
-        pnnr = nyPNnr
+        pnnr = DanSSCCnr()
         Using dbinsert As New SqlConnection(ConfigurationManager.ConnectionStrings("RSSQL").ConnectionString)
             dbinsert.Open()
             Dim commInsert As New SqlCommand("INSERT INTO PakkeNummer (Sendt_til,Sendt_fra,Brugt,Dato,SCID,pakkenr,Akut_type,Sendt_til_adresse,Sendt_til_by,sendt_fra_adresse,Sendt_fra_by,Postdk_nummer,Post_type,SMS,SMSnr,Sendt_til_post,Sendt_til_land,Sendt_fra_post,Sendt_fra_land,Afding, tek, Email,AkutOrdrenr) VALUES (@Sendt_til,@Sendt_fra,@Brugt,@Dato,@SCID,@pakkenr,@Akut_type,@Sendt_til_adresse,@Sendt_til_by,@sendt_fra_adresse,@Sendt_fra_by,@Postdk_nummer,@Post_type,@SMS ,@SMSnr,@Sendt_til_post ,@Sendt_til_land,@Sendt_fra_post,@Sendt_fra_land,@Afding, @tek, @Email,@AkutOrdrenr)", dbinsert)
@@ -279,8 +278,8 @@ Public Class Freight
 
             ' The generated number fills both number columns, and reprint looks rows up by
             ' pakkenr.
-            commInsert.Parameters.AddWithValue("@postdk_nummer", nyPNnr)
-            commInsert.Parameters.AddWithValue("@pakkenr", nyPNnr)
+            commInsert.Parameters.AddWithValue("@postdk_nummer", pnnr)
+            commInsert.Parameters.AddWithValue("@pakkenr", pnnr)
 
             commInsert.Parameters.AddWithValue("@post_type", value.erhverv)
             commInsert.Parameters.AddWithValue("@Akut_type", value.akuttype)
@@ -483,8 +482,8 @@ Public Class Freight
         ' The check digit is the distance up to the next multiple of ten, and 0 when Total already
         ' is one. Example: for digits 12345678901234567 the 3-weighted places give 123 and the
         ' others 32, so Total is 155 and the result is 160 - 155 = 5.
-        Dim tiden As Integer = Math.Ceiling(Total / 10)
-        tmpEndNum = (tiden * 10) - Total
+        Dim tens As Integer = Math.Ceiling(Total / 10)
+        tmpEndNum = (tens * 10) - Total
 
 
         Return tmpEndNum
